@@ -88,7 +88,7 @@ Module Module1
             ' ignored. All arguments are read before extraction, so options apply to every package
             ' wherever they appear.
             If IO.File.Exists(arg) Then
-                a.Add(arg)
+                a.Add(Path.GetFullPath(arg))
             ElseIf arg.ToLower = "-jpg" Then
                 JPG = True
             ElseIf arg.ToLower = "-ogg" Then
@@ -162,16 +162,16 @@ Module Module1
                     ' A nonzero Package means the object sits in a group, whose name becomes a
                     ' subfolder.
                     If pkgIndex <> 0 Then
-                        pkgDir = pkg.GetShortObjectName(pkgIndex) & "\"
+                        pkgDir = pkg.GetShortObjectName(pkgIndex) & "/"
                     End If
-                    Dim fn = Path.Combine(objdfn, folder + "\Textures\" + pkgDir + exp.ObjectNameStr)
+                    Dim fn = Path.Combine(objdfn, folder + "/Textures/" + pkgDir + exp.ObjectNameStr)
                     ' Checked before any directory is created, so a rejected name leaves nothing
                     ' on disk.
                     If Not IsInsideFolder(folder, fn) Then
                         WriteRed("ERROR: Invalid object name " + exp.ObjectNameStr)
                         Continue For
                     End If
-                    Directory.CreateDirectory(folder + "\Textures\" + pkgDir)
+                    Directory.CreateDirectory(folder + "/Textures/" + pkgDir)
                     ' PNG keeps transparency, so masked or alpha-blended textures ignore -jpg.
                     If Not JPG Or tex.bMasked Or tex.Props.GetBool("bAlphaBlend", False) Then
                         bmp.Save(fn + ".png", System.Drawing.Imaging.ImageFormat.Png)
@@ -183,42 +183,42 @@ Module Module1
                     Dim pkgDir = ""
                     Dim pkgIndex = exp.Package
                     If pkgIndex <> 0 Then
-                        pkgDir = pkg.GetShortObjectName(pkgIndex) & "\"
+                        pkgDir = pkg.GetShortObjectName(pkgIndex) & "/"
                     End If
-                    Dim fn = Path.Combine(objdfn, folder + "\Textures\" + pkgDir + exp.ObjectNameStr)
+                    Dim fn = Path.Combine(objdfn, folder + "/Textures/" + pkgDir + exp.ObjectNameStr)
                     If Not IsInsideFolder(folder, fn) Then
                         WriteRed("ERROR: Invalid object name " + exp.ObjectNameStr)
                         Continue For
                     End If
-                    Directory.CreateDirectory(folder + "\Textures\" + pkgDir)
+                    Directory.CreateDirectory(folder + "/Textures/" + pkgDir)
                     SaveFireTexture(exp, fn + ".firet")
                     SaveTexProps(exp, fn + ".ini")
                 Case "WetTexture"
                     Dim pkgDir = ""
                     Dim pkgIndex = exp.Package
                     If pkgIndex <> 0 Then
-                        pkgDir = pkg.GetShortObjectName(pkgIndex) & "\"
+                        pkgDir = pkg.GetShortObjectName(pkgIndex) & "/"
                     End If
-                    Dim fn = Path.Combine(objdfn, folder + "\Textures\" + pkgDir + exp.ObjectNameStr)
+                    Dim fn = Path.Combine(objdfn, folder + "/Textures/" + pkgDir + exp.ObjectNameStr)
                     If Not IsInsideFolder(folder, fn) Then
                         WriteRed("ERROR: Invalid object name " + exp.ObjectNameStr)
                         Continue For
                     End If
-                    Directory.CreateDirectory(folder + "\Textures\" + pkgDir)
+                    Directory.CreateDirectory(folder + "/Textures/" + pkgDir)
                     SaveWetTexture(exp, fn + ".wett")
                     SaveTexProps(exp, fn + ".ini")
                 Case "Font"
                     Dim pkgDir = ""
                     Dim pkgIndex = exp.Package
                     If pkgIndex <> 0 Then
-                        pkgDir = pkg.GetShortObjectName(pkgIndex) & "\"
+                        pkgDir = pkg.GetShortObjectName(pkgIndex) & "/"
                     End If
-                    Dim fn = Path.Combine(objdfn, folder + "\Textures\" + pkgDir + exp.ObjectNameStr)
+                    Dim fn = Path.Combine(objdfn, folder + "/Textures/" + pkgDir + exp.ObjectNameStr)
                     If Not IsInsideFolder(folder, fn) Then
                         WriteRed("ERROR: Invalid object name " + exp.ObjectNameStr)
                         Continue For
                     End If
-                    Directory.CreateDirectory(folder + "\Textures\" + pkgDir)
+                    Directory.CreateDirectory(folder + "/Textures/" + pkgDir)
                     ' Fonts share the Textures folder and get no .ini.
                     SaveFont(exp, fn + ".font")
 
@@ -226,14 +226,14 @@ Module Module1
                     Dim pkgDir = ""
                     Dim pkgIndex = exp.Package
                     If pkgIndex <> 0 Then
-                        pkgDir = pkg.GetShortObjectName(pkgIndex) & "\"
+                        pkgDir = pkg.GetShortObjectName(pkgIndex) & "/"
                     End If
-                    Dim fn = Path.Combine(objdfn, folder + "\Sounds\" + pkgDir + exp.ObjectNameStr)
+                    Dim fn = Path.Combine(objdfn, folder + "/Sounds/" + pkgDir + exp.ObjectNameStr)
                     If Not IsInsideFolder(folder, fn) Then
                         WriteRed("ERROR: Invalid object name " + exp.ObjectNameStr)
                         Continue For
                     End If
-                    Directory.CreateDirectory(folder + "\Sounds\" + pkgDir)
+                    Directory.CreateDirectory(folder + "/Sounds/" + pkgDir)
                     If OGG Then
                         ' Temp files land in the package's folder because Main set the current
                         ' directory there.
