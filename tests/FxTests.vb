@@ -32,7 +32,7 @@ Public Class FxTests
         Return New BinaryReader(File.OpenRead(Path.Combine(Dir, "Fx/Textures", name)))
     End Function
 
-    Private Shared Function ZString(ByVal r As BinaryReader) As String
+    Friend Shared Function ZString(ByVal r As BinaryReader) As String
         Dim s = ""
         Dim b = r.ReadByte()
         Do While b <> 0
