@@ -38,6 +38,15 @@ Namespace PackageClasses
         End Property
 
         ''' <summary>
+        ''' Rewinds the reader and leaves it past the properties, where the class's own data starts.
+        ''' </summary>
+        Friend Function ClassData() As UnReader
+            Data.R.BaseStream.Position = 0
+            GetProperties()
+            Return Data.R
+        End Function
+
+        ''' <summary>
         ''' Reads the tagged properties from the reader's position and leaves it just past "None".
         ''' At position 0 an object with RF_HasStack first has its state frame skipped.
         ''' </summary>
@@ -178,12 +187,11 @@ Namespace PackageClasses
         Public Function GetActorList() As Integer()
             For Each e In ExportTable
                 If Utils.NameEq(e.ObjectNameStr, "MyLevel") AndAlso Utils.NameEq(e.ClassNameStr, "Level") Then
-                    e.Data.R.BaseStream.Position = 0
-                    e.GetProperties()
-                    Dim a(e.Data.R.ReadInt32() - 1) As Integer
-                    e.Data.R.ReadInt32()
+                    Dim r = e.ClassData()
+                    Dim a(r.ReadInt32() - 1) As Integer
+                    r.ReadInt32()
                     For i = 0 To a.Length - 1
-                        a(i) = e.Data.R.ReadCompact()
+                        a(i) = r.ReadCompact()
                     Next
                     Return a
                 End If

@@ -53,9 +53,7 @@ Namespace ResExporters
         ''' A Palette export's colours, opaque.
         ''' </summary>
         Public Function GetPalette(ByVal exp As ExportTableItem) As Color()
-            Dim r = exp.Data.R
-            r.BaseStream.Position = 0
-            exp.GetProperties()
+            Dim r = exp.ClassData()
             Dim c(r.ReadCompact() - 1) As Color
             For i = 0 To c.Length - 1
                 Dim b = r.ReadBytes(4)
@@ -70,9 +68,7 @@ Namespace ResExporters
         ''' The sound's data as stored: a whole WAV file.
         ''' </summary>
         Public Function GetSound(ByVal exp As ExportTableItem) As Byte()
-            Dim r = exp.Data.R
-            r.BaseStream.Position = 0
-            exp.GetProperties()
+            Dim r = exp.ClassData()
             r.ReadCompact()
             If exp.Pkg.PackageVersion >= 63 Then r.ReadInt32()
             Return r.ReadBytes(r.ReadCompact())
@@ -127,9 +123,7 @@ Namespace ResExporters
         ''' A Model export in full.
         ''' </summary>
         Public Function GetModel(ByVal exp As ExportTableItem) As Model
-            Dim r = exp.Data.R
-            r.BaseStream.Position = 0
-            exp.GetProperties()
+            Dim r = exp.ClassData()
             Dim m As New Model With {.Name = exp.ObjectNameStr, .Level = exp.Pkg}
             r.ReadBytes(25 + 16)
             m.Vectors = ReadArray(Of Vector)(r, AddressOf r.ReadVector)
@@ -168,9 +162,7 @@ Namespace ResExporters
         ''' A Polys export: the brush polygons.
         ''' </summary>
         Public Function GetPolys(ByVal exp As ExportTableItem) As Polys
-            Dim r = exp.Data.R
-            r.BaseStream.Position = 0
-            exp.GetProperties()
+            Dim r = exp.ClassData()
             Dim res As New Polys With {.Pkg = exp.Pkg}
             Dim num = r.ReadInt32()
             r.ReadInt32()
