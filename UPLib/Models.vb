@@ -7,25 +7,23 @@ Namespace Models
         Public Plane As New Plane
         Public ZoneMask As Long
         Public NodeFlags, iZone0, iZone1, NumVertices As Byte
-        Public iVertPool, iSurf, iChild0, iChild1, iChild2, iCollisionBound, iRenderBound, iLeaf0, iLeaf1 As Integer
+        Public iVertPool, iSurf, iChild0, iChild1, iChild2, iCollisionBound, iLeaf0, iLeaf1 As Integer
     End Class
 
     Public Class Surf
-        Public Texture, PolyFlags, pBase, vNormal, vTextureU, vTextureV, iLightMap, iBrushPoly, Actor As Integer
+        Public Texture, PolyFlags, pBase, vNormal, vTextureU, vTextureV, iLightMap As Integer
         Public PanU, PanV As Short
     End Class
 
     Public Class Vert
-        Public pVertex, iSide As Integer
+        Public pVertex As Integer
     End Class
 
     Public Class Zone
         Public ZoneActor As Integer
-        Public Connectivity, Visibility As Long
     End Class
 
     Public Class Leaf
-        Public iZone, iPermeating, iVolumetric As Integer
         Public VisibleZones As Long
     End Class
 

@@ -1,6 +1,6 @@
 Namespace PackageClasses
     Public Class ImportTableItem
-        Public ClassPackage, ClassName, ObjectName As String
+        Public ClassName, ObjectName As String
         Public Package As Integer
     End Class
 
@@ -13,12 +13,12 @@ Namespace PackageClasses
 
     Public Class ExportTableItem
         Public Pkg As Package
-        Public ClassIndex As Integer
+        Friend ClassIndex As Integer
         Public ObjectNameStr As String
         Public Package As Integer
         Public ObjectFlags As Integer
         Public OriginalSize As Integer
-        Public SerialOffset As Integer
+        Friend SerialOffset As Integer
         Private _data As ExportData
 
         Public ReadOnly Property ClassNameStr As String
@@ -103,9 +103,9 @@ Namespace PackageClasses
     Public Class Package
         Public PackageVersion As Integer
         Public Names As New List(Of String)
-        Public ImportTable As New List(Of ImportTableItem)
+        Friend ImportTable As New List(Of ImportTableItem)
         Public ExportTable As New List(Of ExportTableItem)
-        Public Bytes As Byte()
+        Friend Bytes As Byte()
         Private ReadOnly _name As String
 
         Public Sub New(ByVal file As String)
@@ -138,8 +138,9 @@ Namespace PackageClasses
 
             r.BaseStream.Position = importOffset
             For i = 1 To importCount
-                ImportTable.Add(New ImportTableItem With {.ClassPackage = Names(r.ReadCompact()),
-                    .ClassName = Names(r.ReadCompact()), .Package = r.ReadInt32(), .ObjectName = Names(r.ReadCompact())})
+                r.ReadCompact()
+                ImportTable.Add(New ImportTableItem With {.ClassName = Names(r.ReadCompact()), .Package = r.ReadInt32(),
+                    .ObjectName = Names(r.ReadCompact())})
             Next
 
             r.BaseStream.Position = exportOffset
@@ -210,7 +211,7 @@ Namespace PackageClasses
         ''' <summary>
         ''' A reader over the value's bytes.
         ''' </summary>
-        Public Function R() As UnReader
+        Friend Function R() As UnReader
             Return New UnReader(New MemoryStream(RawValue, False))
         End Function
     End Class

@@ -111,6 +111,13 @@ Namespace ResExporters
     End Class
 
     Public Module Levels
+        ''' <summary>
+        ''' Returns v; the other arguments are fields that are read and dropped.
+        ''' </summary>
+        Private Function Keep(Of T)(ByVal v As T, ByVal ParamArray dropped As Object()) As T
+            Return v
+        End Function
+
         Private Function ReadArray(Of T)(ByVal r As UnReader, ByVal item As Func(Of T)) As List(Of T)
             Dim l As New List(Of T)
             For i = 1 To r.ReadCompact()
@@ -132,17 +139,17 @@ Namespace ResExporters
                 .Plane = New Plane With {.X = r.ReadSingle(), .Y = r.ReadSingle(), .Z = r.ReadSingle(), .W = r.ReadSingle()},
                 .ZoneMask = r.ReadInt64(), .NodeFlags = r.ReadByte(), .iVertPool = r.ReadCompact(),
                 .iSurf = r.ReadCompact(), .iChild0 = r.ReadCompact(), .iChild1 = r.ReadCompact(),
-                .iChild2 = r.ReadCompact(), .iCollisionBound = r.ReadCompact(), .iRenderBound = r.ReadCompact(),
+                .iChild2 = r.ReadCompact(), .iCollisionBound = Keep(r.ReadCompact(), r.ReadCompact()),
                 .iZone0 = r.ReadByte(), .iZone1 = r.ReadByte(), .NumVertices = r.ReadByte(),
                 .iLeaf0 = r.ReadInt32(), .iLeaf1 = r.ReadInt32()})
             m.Surfs = ReadArray(r, Function() New Surf With {.Texture = r.ReadCompact(), .PolyFlags = r.ReadInt32(),
                 .pBase = r.ReadCompact(), .vNormal = r.ReadCompact(), .vTextureU = r.ReadCompact(),
-                .vTextureV = r.ReadCompact(), .iLightMap = r.ReadCompact(), .iBrushPoly = r.ReadCompact(),
-                .PanU = r.ReadInt16(), .PanV = r.ReadInt16(), .Actor = r.ReadCompact()})
-            m.Verts = ReadArray(r, Function() New Vert With {.pVertex = r.ReadCompact(), .iSide = r.ReadCompact()})
+                .vTextureV = r.ReadCompact(), .iLightMap = Keep(r.ReadCompact(), r.ReadCompact()),
+                .PanU = r.ReadInt16(), .PanV = Keep(r.ReadInt16(), r.ReadCompact())})
+            m.Verts = ReadArray(r, Function() New Vert With {.pVertex = Keep(r.ReadCompact(), r.ReadCompact())})
             r.ReadInt32()
             For i = 1 To r.ReadInt32()
-                m.Zones.Add(New Zone With {.ZoneActor = r.ReadCompact(), .Connectivity = r.ReadInt64(), .Visibility = r.ReadInt64()})
+                m.Zones.Add(New Zone With {.ZoneActor = Keep(r.ReadCompact(), r.ReadInt64(), r.ReadInt64())})
             Next
             m.Polys = r.ReadCompact()
             m.LightMaps = ReadArray(r, Function() New LightMap With {.DataOffset = r.ReadInt32(), .Pan = r.ReadVector(),
@@ -152,8 +159,10 @@ Namespace ResExporters
             r.ReadBytes(25 * r.ReadCompact())
             Dim hulls = r.ReadBytes(4 * r.ReadCompact())
             m.LeafHulls.Write(hulls, 0, hulls.Length)
-            m.Leaves = ReadArray(r, Function() New Leaf With {.iZone = r.ReadCompact(), .iPermeating = r.ReadCompact(),
-                .iVolumetric = r.ReadCompact(), .VisibleZones = r.ReadInt64()})
+            m.Leaves = ReadArray(r, Function()
+                                        Keep(r.ReadCompact(), r.ReadCompact(), r.ReadCompact())
+                                        Return New Leaf With {.VisibleZones = r.ReadInt64()}
+                                    End Function)
             m.Lights = ReadArray(Of Integer)(r, AddressOf r.ReadCompact)
             Return m
         End Function
