@@ -178,6 +178,7 @@ Module Module1
                     Else
                         SaveJPG(bmp, fn + ".jpg")
                     End If
+                    bmp.Dispose()
                     SaveTexProps(exp, fn + ".ini")
                 Case "FireTexture"
                     Dim pkgDir = ""
@@ -244,7 +245,8 @@ Module Module1
                         ' temp names contain no spaces, so they need no quotes.
                         Shell("""" & InMyDir("oggenc.exe") & """ -o " & tmpogg & " " & tmpwav, AppWinStyle.MinimizedFocus, True, -1)
                         IO.File.Delete(tmpwav)
-                        ' File.Move fails if the .ogg already exists.
+                        ' File.Move fails if the .ogg already exists, so an earlier one is replaced.
+                        IO.File.Delete(fn + ".ogg")
                         IO.File.Move(tmpogg, fn + ".ogg")
                     Else
                         IO.File.WriteAllBytes(fn + ".wav", GetSound(exp))
@@ -469,15 +471,16 @@ Module Module1
             Console.ResetColor()
         End If
 
-        t3d.WriteLine("Begin Map")
-        For i = 0 To a.GetUpperBound(0)
-            ' Actor list entries are 1-based export references, and 0 marks an empty slot.
-            If a(i) <> 0 Then t3d.Write(ActorToT3D(pkg.ExportTable(a(i) - 1)))
-        Next
-        t3d.WriteLine("End Map")
-        t3d.Close()
-        ' The .t3d is closed before the binary model is written.
-        SaveLevelModel(lvlmdl, bspfile)
+        Using t3d
+            t3d.WriteLine("Begin Map")
+            For i = 0 To a.GetUpperBound(0)
+                ' Actor list entries are 1-based export references, and 0 marks an empty slot.
+                If a(i) <> 0 Then t3d.Write(ActorToT3D(pkg.ExportTable(a(i) - 1)))
+            Next
+            t3d.WriteLine("End Map")
+        End Using
+        ' The .t3d is closed before the binary model is written. Without a model there is no .bsp.
+        If Not lvlmdl Is Nothing Then SaveLevelModel(lvlmdl, bspfile)
     End Sub
 
     ''' <summary>

@@ -2,7 +2,7 @@
 ''' DM-Test.unr: a PlayerStart, a Mover with its brush, a CSG Brush and the level model Model1.
 ''' </summary>
 Public Class LevelTests
-    Private Shared Function MakeMap(ByVal dir As String, ByVal iLightMap As Integer) As String
+    Private Shared Function MakeMap(ByVal dir As String, ByVal iLightMap As Integer, Optional ByVal modelFlags As Integer = &H70001) As String
         Dim pw As New PkgWriter(69)
         Dim engine = pw.Import("Core", "Package", 0, "Engine")
         Dim cls = Function(name As String) pw.Import("Core", "Class", engine, name)
@@ -18,7 +18,7 @@ Public Class LevelTests
         Dim brush = pw.Export(cls("Model"), "Model2", Model(pw, pw.Export(cls("Polys"), "Polys3", poly), -1, False))
         actors.Add(pw.Export(cls("Mover"), "Mover0", New Buf(pw).ObjP("Brush", brush).None()))
         actors.Add(pw.Export(cls("Brush"), "Brush0", New Buf(pw).ObjP("Brush", brush).None()))
-        pw.Export(cls("Model"), "Model1", Model(pw, tex, iLightMap, True), 0, &H70001)
+        pw.Export(cls("Model"), "Model1", Model(pw, tex, iLightMap, True), 0, modelFlags)
         Dim level = New Buf(pw).None().I(actors.Count, actors.Count)
         actors.ForEach(Sub(a) level.CI(a))
         pw.Export(cls("Level"), "MyLevel", level)
@@ -69,5 +69,14 @@ Public Class LevelTests
     <Fact>
     Public Sub BadReferenceStopsTheBsp()
         Assert.Contains("ERROR: Invalid BspSurf.iLightMap", PkgWriter.Run(MakeMap(PkgWriter.TempDir(), 5)))
+    End Sub
+
+    <Fact>
+    Public Sub NoLevelModelStillWritesT3d()
+        Dim dir = PkgWriter.TempDir()
+        Dim output = PkgWriter.Run(MakeMap(dir, -1, 0))
+        Assert.Contains("Level model not found." & vbLf & "Finished.", output.Replace(vbCrLf, vbLf))
+        Assert.EndsWith("End Map", File.ReadAllText(Path.Combine(dir, "DM-Test.t3d")).TrimEnd())
+        Assert.False(File.Exists(Path.Combine(dir, "DM-Test.bsp")))
     End Sub
 End Class

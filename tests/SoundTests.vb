@@ -45,7 +45,10 @@ Public Class SoundTests
         Dim link = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "oggenc.exe")
         If Not File.Exists(link) Then Process.Start("ln", "-s /usr/bin/oggenc " & link).WaitForExit()
         Dim dir = PkgWriter.TempDir()
-        PkgWriter.Run("-ogg", MakeSound(Path.Combine(dir, "Snd.uax"), 69))
+        Dim pkg = MakeSound(Path.Combine(dir, "Snd.uax"), 69)
+        PkgWriter.Run("-ogg", pkg)
+        ' A second run replaces the .ogg of the first.
+        Assert.Contains("Finished.", PkgWriter.Run("-ogg", pkg))
         Dim ogg = File.ReadAllBytes(Path.Combine(dir, "Snd/Sounds/Fx/Beep.ogg"))
         Assert.Equal("OggS", Text.Encoding.ASCII.GetString(ogg, 0, 4))
         Assert.Empty(Directory.GetFiles(dir, "temp*"))
