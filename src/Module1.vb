@@ -307,7 +307,7 @@ Module Module1
                     bw.Write(&HFF000000)
                 End If
             Next
-            bw.Write(CBool(p.GetBool("bRising")))
+            bw.Write(p.GetBool("bRising"))
             bw.Write(CByte(p.GetInt("RenderHeat")))
             bw.Write(p.GetInt("SparksLimit"))
             ' After GetProperties the reader sits past the property list. These reads skip the
@@ -403,8 +403,7 @@ Module Module1
                     ElseIf page > 0 AndAlso Not Utils.NameEq(font.Pkg.ExportTable(page - 1).ClassNameStr, "Texture") Then
                         Return False
                     End If
-                    Dim page_name = font.Pkg.GetFullObjectName(page)
-                    bw.WriteZString(page_name)
+                    bw.WriteZString(font.Pkg.GetFullObjectName(page))
                     Dim NumChars = font.Data.R.ReadCompact
                     If NumChars > 255 Then
                         Return False
@@ -427,7 +426,7 @@ Module Module1
             If Utils.StrEq(exp.ClassNameStr, "Model") Then
                 ' Only models whose flags are exactly &H70001 are candidates. A candidate named
                 ' Model1 wins at once.
-                If CInt(exp.ObjectFlags) = &H70001 Then
+                If exp.ObjectFlags = &H70001 Then
                     If Utils.StrEq(exp.ObjectNameStr, "Model1") Then
                         Return exp
                     Else
@@ -496,8 +495,6 @@ Module Module1
         stream.WriteLine("PostScale=(SheerAxis=SHEER_ZX)")
         stream.WriteLine("Group=""Cube""")
 
-        Dim StrBuilder As New System.Text.StringBuilder
-
         stream.WriteLine("Begin Brush Name=" + mdl.Name)
         stream.WriteLine("Begin PolyList")
 
@@ -518,7 +515,7 @@ Module Module1
                 stream.WriteLine("TextureU " + mdl.Vectors(surf.vTextureU).ToT3DString)
                 stream.WriteLine("TextureV " + mdl.Vectors(surf.vTextureV).ToT3DString)
                 If surf.PanU <> 0 Or surf.PanV <> 0 Then
-                    stream.WriteLine("Pan U=" & CInt(surf.PanU) & " V=" & CInt(surf.PanV))
+                    stream.WriteLine("Pan U=" & surf.PanU & " V=" & surf.PanV)
                 End If
 
                 For i = node.iVertPool + node.NumVertices - 1 To node.iVertPool Step -1
