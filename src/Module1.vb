@@ -82,13 +82,13 @@ Module Module1
     End Function
 
     Sub Main()
-        Dim a As New List(Of String)
+        Dim inputs As New List(Of String)
         For Each arg In My.Application.CommandLineArgs
             ' An argument naming an existing file is always an input, and unknown options are
             ' ignored. All arguments are read before extraction, so options apply to every package
             ' wherever they appear.
             If IO.File.Exists(arg) Then
-                a.Add(Path.GetFullPath(arg))
+                inputs.Add(Path.GetFullPath(arg))
             ElseIf arg.ToLower = "-jpg" Then
                 JPG = True
             ElseIf arg.ToLower = "-ogg" Then
@@ -99,7 +99,7 @@ Module Module1
                 JPGQuality = CLng(arg.Substring(13))
             End If
         Next
-        If a.Count = 0 Then
+        If inputs.Count = 0 Then
             Console.WriteLine("UnExtract" & vbNewLine & _
                             "by Selritec, 2021" & vbNewLine & _
                             vbNewLine & _
@@ -116,7 +116,7 @@ Module Module1
             Console.ReadKey(True)
 
         Else
-            For Each p In a
+            For Each p In inputs
                 ' Output folders and temp files use relative paths, so they land beside each
                 ' package.
                 My.Computer.FileSystem.CurrentDirectory = Path.GetDirectoryName(p)
@@ -132,7 +132,7 @@ Module Module1
 
     Sub ExtractPackage(ByVal file As String)
         Console.WriteLine("Extracting " + file + "...")
-        Dim objdfn = "."
+        Dim outputRoot = "."
         Dim pkg As New UPLib.PackageClasses.Package(file)
 
 
@@ -164,7 +164,7 @@ Module Module1
                     If pkgIndex <> 0 Then
                         pkgDir = pkg.GetShortObjectName(pkgIndex) & "/"
                     End If
-                    Dim fn = Path.Combine(objdfn, folder + "/Textures/" + pkgDir + exp.ObjectNameStr)
+                    Dim fn = Path.Combine(outputRoot, folder + "/Textures/" + pkgDir + exp.ObjectNameStr)
                     ' Checked before any directory is created, so a rejected name leaves nothing
                     ' on disk.
                     If Not IsInsideFolder(folder, fn) Then
@@ -186,7 +186,7 @@ Module Module1
                     If pkgIndex <> 0 Then
                         pkgDir = pkg.GetShortObjectName(pkgIndex) & "/"
                     End If
-                    Dim fn = Path.Combine(objdfn, folder + "/Textures/" + pkgDir + exp.ObjectNameStr)
+                    Dim fn = Path.Combine(outputRoot, folder + "/Textures/" + pkgDir + exp.ObjectNameStr)
                     If Not IsInsideFolder(folder, fn) Then
                         WriteRed("ERROR: Invalid object name " + exp.ObjectNameStr)
                         Continue For
@@ -200,7 +200,7 @@ Module Module1
                     If pkgIndex <> 0 Then
                         pkgDir = pkg.GetShortObjectName(pkgIndex) & "/"
                     End If
-                    Dim fn = Path.Combine(objdfn, folder + "/Textures/" + pkgDir + exp.ObjectNameStr)
+                    Dim fn = Path.Combine(outputRoot, folder + "/Textures/" + pkgDir + exp.ObjectNameStr)
                     If Not IsInsideFolder(folder, fn) Then
                         WriteRed("ERROR: Invalid object name " + exp.ObjectNameStr)
                         Continue For
@@ -214,7 +214,7 @@ Module Module1
                     If pkgIndex <> 0 Then
                         pkgDir = pkg.GetShortObjectName(pkgIndex) & "/"
                     End If
-                    Dim fn = Path.Combine(objdfn, folder + "/Textures/" + pkgDir + exp.ObjectNameStr)
+                    Dim fn = Path.Combine(outputRoot, folder + "/Textures/" + pkgDir + exp.ObjectNameStr)
                     If Not IsInsideFolder(folder, fn) Then
                         WriteRed("ERROR: Invalid object name " + exp.ObjectNameStr)
                         Continue For
@@ -229,7 +229,7 @@ Module Module1
                     If pkgIndex <> 0 Then
                         pkgDir = pkg.GetShortObjectName(pkgIndex) & "/"
                     End If
-                    Dim fn = Path.Combine(objdfn, folder + "/Sounds/" + pkgDir + exp.ObjectNameStr)
+                    Dim fn = Path.Combine(outputRoot, folder + "/Sounds/" + pkgDir + exp.ObjectNameStr)
                     If Not IsInsideFolder(folder, fn) Then
                         WriteRed("ERROR: Invalid object name " + exp.ObjectNameStr)
                         Continue For
@@ -459,7 +459,7 @@ Module Module1
     End Function
     Sub SaveLevel(ByVal pkg As UPLib.PackageClasses.Package, ByVal t3dfile As String, ByVal bspfile As String)
         Dim t3d As New StreamWriter(t3dfile)
-        Dim a = pkg.GetActorList
+        Dim actors = pkg.GetActorList
         Dim lvlmdlexp = FindLevelModel(pkg)
         Dim lvlmdl As UPLib.Models.Model = Nothing
         If Not lvlmdlexp Is Nothing Then
@@ -472,9 +472,9 @@ Module Module1
 
         Using t3d
             t3d.WriteLine("Begin Map")
-            For i = 0 To a.GetUpperBound(0)
+            For i = 0 To actors.GetUpperBound(0)
                 ' Actor list entries are 1-based export references, and 0 marks an empty slot.
-                If a(i) <> 0 Then t3d.Write(ActorToT3D(pkg.ExportTable(a(i) - 1)))
+                If actors(i) <> 0 Then t3d.Write(ActorToT3D(pkg.ExportTable(actors(i) - 1)))
             Next
             t3d.WriteLine("End Map")
         End Using
